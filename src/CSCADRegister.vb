@@ -1,0 +1,173 @@
+Imports Microsoft.Win32
+Imports System.IO
+
+Public Class CSCADRegister
+    ''' <summary>
+    ''' Ends in a separator because the loader path is built by plain concatenation.
+    ''' </summary>
+    Public Shared InstallPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "JalsaLix\DratenoCAD Tools\")
+    ''' <summary>
+    ''' Read once, when the class is first touched. CADs installed afterwards are not listed.
+    ''' </summary>
+    Public Shared CSCADs As List(Of GetInstalledCSCAD.CSCAD) = GetInstalledCSCAD.GetCSCADs
+    ''' <summary>
+    ''' True only when LOADCTRLS is 2, MANAGED is 1 and LOADER matches the DLL under InstallPath
+    ''' ignoring case. A missing key or any read error gives False.
+    ''' </summary>
+    Public Shared Function IsPluginInstalled(ByVal CADVersion As String) As Boolean
+        Try
+            Dim tmp = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications\TELLEZAMan")
+            If tmp IsNot Nothing Then
+                If CInt(tmp.GetValue("LOADCTRLS", 0)) = 2 AndAlso CInt(tmp.GetValue("MANAGED", 0)) = 1 Then
+                    Dim loader As String = tmp.GetValue("LOADER", "")
+                    Dim Partloader As String = InstallPath & "TELLEZAMan_C.dll"
+                    If loader.ToLower = Partloader.ToLower Then Return True
+                End If
+            End If
+        Catch ex As Exception
+
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' With Load set, writes the TELLEZAMan entry and copies the cui into the config folder.
+    ''' Without it, removes both. Errors are swallowed, so the caller cannot tell whether it worked.
+    ''' </summary>
+    Friend Shared Sub SetDll(CADVersion As String, Load As Boolean)
+        Try
+            'SOFTWARE\CSCAD\CSCAD22x64\Applications
+            Dim TellezaCui = Path.Combine(CommonConstant.InstallPath, "telleza.cui")
+            Dim CSCADPath = Path.Combine(CommonConstant.ConfigDir, "CSCAD")
+            Dim dir = Directory.CreateDirectory(CSCADPath)
+            Dim TellezaCuiCopy = Path.Combine(CSCADPath, "telleza.cui")
+            Using Key = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications")
+                If Load Then
+                    Dim Loader = InstallPath & "TELLEZAMan_C.dll"
+                    Dim TELLEZAMan = Key.CreateSubKey("TELLEZAMan")
+                    TELLEZAMan.SetValue("DESCRIPTION", "赫思CAD工具")
+                    TELLEZAMan.SetValue("LOADCTRLS", 2, RegistryValueKind.DWord)
+                    TELLEZAMan.SetValue("LOADER", Loader, RegistryValueKind.String)
+                    TELLEZAMan.SetValue("MANAGED", 1, RegistryValueKind.DWord)
+
+                    ' File.Copy does not overwrite. If a copy already exists this throws after the
+                    ' registry values are written, and the outer Catch hides it.
+                    IO.File.Copy(TellezaCui, TellezaCuiCopy)
+                Else
+                    ' False makes a missing subkey a no-op rather than an error.
+                    Key.DeleteSubKeyTree("TELLEZAMan", False)
+                    Try
+                        IO.File.Delete(TellezaCuiCopy)
+                    Catch ex As Exception
+
+                    End Try
+                End If
+            End Using
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Appends SS to SRCHPATH and/or PlotStylePath of each profile. GetCSCADs never sets Profiles,
+    ''' so it must be filled in first. Otherwise the outer Catch ends this with nothing written.
+    ''' </summary>
+    Friend Shared Sub AddCSCADSupportPath(SS As String, AddSupport As Boolean, AddPlotSheet As Boolean, CAD As GetInstalledCSCAD.CSCAD)
+        Try
+            For Each Profile In CAD.Profiles
+                'SOFTWARE\CSCAD\CSCAD22x64\Profiles\Default\Config
+                'WorkDir
+                If AddSupport Then
+                    ' Each value has its own Try, so a missing profile key fails only that step
+                    ' and the loop goes on.
+                    Try
+                        Dim key1 = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\CSCAD\CSCAD" & CAD.Ver & "\Profiles\" & Profile & "\Config", True)
+                        ' Existing entries are matched ignoring case and written back lowercased,
+                        ' with empty entries dropped. For example, "C:\A;;D:\B" plus "E:\S" gives
+                        ' "c:\a;d:\b;E:\S", and an empty value gives ";E:\S".
+                        Dim alreadypaths = key1.GetValue("SRCHPATH", "").ToString.ToLower.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
+                        If Not alreadypaths.Contains(SS.ToLower) Then
+                            key1.SetValue("SRCHPATH", String.Join(";", alreadypaths) & ";" & SS)
+                        End If
+                        key1.Close()
+                    Catch ex As Exception
+                    End Try
+                End If
+                'PlotStylePath
+                If AddPlotSheet Then
+                    Try
+                        Dim key2 = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\CSCAD\CSCAD" & CAD.Ver & "\Profiles\" & Profile & "\Config", True)
+                        Dim alreadypaths = key2.GetValue("PlotStylePath", "").ToString.ToLower.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
+                        If Not alreadypaths.Contains(SS.ToLower) Then
+                            key2.SetValue("PlotStylePath", String.Join(";", alreadypaths) & ";" & SS)
+                        End If
+                        key2.Close()
+                    Catch ex As Exception
+                    End Try
+                End If
+            Next
+        Catch ex As Exception
+        End Try
+    End Sub
+
+End Class
+
+Public Class GetInstalledCSCAD
+    ''' <summary>
+    ''' Ver holds "\&lt;version key&gt;\&lt;subkey&gt;", which is appended to "SOFTWARE\CSCAD\CSCAD"
+    ''' when building registry paths. The constructor leaves Profiles unset.
+    ''' </summary>
+    Public Structure CSCAD
+        Public Innerver As Single
+        Public Name As String
+        Public Ver As String
+        Public AcadLocation As String
+        Public Profiles As String()
+
+        Public Sub New(Name As String, Ver As String, Innerver As Single, AcadLocation As String)
+            Me.Name = Name
+            Me.Ver = Ver
+            Me.Innerver = Innerver
+            Me.AcadLocation = AcadLocation
+        End Sub
+
+    End Structure
+
+    Public Shared Function GetCSCADs(Optional ByVal Down As Single = 22, Optional ByVal Up As Single = 9999) As List(Of CSCAD)
+        Dim i As New List(Of CSCAD)
+        Try
+            Dim UEVs = {"SOFTWARE\CSCAD\CSCAD"}
+            For Each UEV In UEVs
+                Dim UEVKey1 = My.Computer.Registry.LocalMachine.OpenSubKey(UEV)
+                For Each v In UEVKey1.GetSubKeyNames
+                    Try
+                        ' Only names like "V23x64" match, leaving "23". Any other name gives "",
+                        ' CSng throws, and the catch skips that subkey. Down and Up are inclusive.
+                        Dim innerv = System.Text.RegularExpressions.Regex.Match(v, "(?<=^V)\d{2}(?=x64$)").Value
+                        Dim innervsing As Single = CSng(innerv)
+                        If innervsing > Up OrElse innervsing < Down Then Continue For
+                        Dim Key = UEVKey1.OpenSubKey(v)
+                        'SOFTWARE\CSCAD\CSCAD22\Profiles\Default\Config
+                        For Each Profile In Key.GetSubKeyNames
+                            Dim Key2 = Key.OpenSubKey(Profile)
+                            Dim InstallDir = Key2.GetValue("InstallDir", "")
+                            If InstallDir = "" Then
+                                Key2.Close()
+                                Continue For
+                            End If
+                            Dim aCompatible As New CSCAD(String.Format("CSCAD V{0}", innerv), "\" & v & "\" & Profile, innervsing, InstallDir)
+                            i.Add(aCompatible)
+                            Key2.Close()
+                        Next
+                        Key.Close()
+                    Catch ex As Exception
+
+                    End Try
+                Next
+                UEVKey1.Close()
+            Next
+        Catch ex As Exception
+        End Try
+        Return i
+    End Function
+
+End Class
