@@ -5,7 +5,7 @@ Public Class CSCADRegister
     ''' <summary>
     ''' Ends in a separator because the loader path is built by plain concatenation.
     ''' </summary>
-    Public Shared InstallPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "JalsaLix\DratenoCAD Tools\")
+    Public Shared InstallPath As String = CommonConstant.InstallPath
     ''' <summary>
     ''' Read once, when the class is first touched. CADs installed afterwards are not listed.
     ''' </summary>
@@ -133,28 +133,38 @@ Public Class GetInstalledCSCAD
     End Structure
 
     Public Shared Function GetCSCADs(Optional ByVal Down As Single = 22, Optional ByVal Up As Single = 9999) As List(Of CSCAD)
+        Return GetCADs("SOFTWARE\CSCAD\CSCAD", "(?<=^V)\d{2}(?=x64$)", "InstallDir", "CSCAD V{0}", Down, Up)
+    End Function
+
+    ''' <summary>
+    ''' The CADs under HKLM Root\&lt;version key&gt;\&lt;product key&gt; whose LocationValue is set,
+    ''' the version being the part of the version key that VersionPattern matches; Ver is relative
+    ''' to Root. AutoCAD and ZWCAD are found the same way as CSCAD.
+    ''' </summary>
+    Friend Shared Function GetCADs(Root As String, VersionPattern As String, LocationValue As String, NameFormat As String, Down As Single, Up As Single) As List(Of CSCAD)
         Dim i As New List(Of CSCAD)
         Try
-            Dim UEVs = {"SOFTWARE\CSCAD\CSCAD"}
+            Dim UEVs = {Root}
             For Each UEV In UEVs
                 Dim UEVKey1 = My.Computer.Registry.LocalMachine.OpenSubKey(UEV)
                 For Each v In UEVKey1.GetSubKeyNames
                     Try
-                        ' Only names like "V23x64" match, leaving "23". Any other name gives "",
-                        ' CSng throws, and the catch skips that subkey. Down and Up are inclusive.
-                        Dim innerv = System.Text.RegularExpressions.Regex.Match(v, "(?<=^V)\d{2}(?=x64$)").Value
+                        ' For CSCAD only names like "V23x64" match, in any case as the registry's names,
+                        ' leaving "23". Any other name gives "", CSng throws, and the catch skips that
+                        ' subkey. Down and Up are inclusive.
+                        Dim innerv = System.Text.RegularExpressions.Regex.Match(v, VersionPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Value
                         Dim innervsing As Single = CSng(innerv)
                         If innervsing > Up OrElse innervsing < Down Then Continue For
                         Dim Key = UEVKey1.OpenSubKey(v)
                         'SOFTWARE\CSCAD\CSCAD22\Profiles\Default\Config
                         For Each Profile In Key.GetSubKeyNames
                             Dim Key2 = Key.OpenSubKey(Profile)
-                            Dim InstallDir = Key2.GetValue("InstallDir", "")
+                            Dim InstallDir = Key2.GetValue(LocationValue, "")
                             If InstallDir = "" Then
                                 Key2.Close()
                                 Continue For
                             End If
-                            Dim aCompatible As New CSCAD(String.Format("CSCAD V{0}", innerv), "\" & v & "\" & Profile, innervsing, InstallDir)
+                            Dim aCompatible As New CSCAD(String.Format(NameFormat, innerv), "\" & v & "\" & Profile, innervsing, InstallDir)
                             i.Add(aCompatible)
                             Key2.Close()
                         Next

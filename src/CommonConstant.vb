@@ -42,4 +42,9 @@ Public Class CommonConstant
 
 
     Public Shared HttpAPIUrl As String = "https://cad.example/telleza/"
+
+    ''' <summary>
+    ''' The command-line arguments, set by the application's start-up event.
+    ''' </summary>
+    Public Shared Args As String() = {}
 End Class

@@ -15,7 +15,7 @@ Public Class UpdateModel
     Implements INotifyPropertyChanged
 
     Private _appPath As String = Assembly.GetExecutingAssembly().Location '本程序所在路径
-    Private _AlviRaUpdateAPIUrl As String = "https://updates.example/Install2025/SetupUpdate.ashx" '更新API
+    Friend Shared _AlviRaUpdateAPIUrl As String = "https://updates.example/Install2025/SetupUpdate.ashx" '更新API
 
     Private TargetUpdateFile As String '更新文件路径
 
