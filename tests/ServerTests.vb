@@ -40,8 +40,18 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub Download_MissingFileOrNoServerNeverFinishes()
-        Dim server = StartServer(NewFolder())
+    Public Sub Workshop_DownloadsNamedFromTheUrl_NeverFinishesWhenMissingOrNoServer()
+        Dim site = NewFolder()
+        WriteFile(Path.Combine(site, "TELLEZA", "TELLEZAWorkshop", "TELLEZAWorkshop.exe"), "workshop")
+        Dim server = StartServer(site)
+        Dim temp = NewFolder()
+        ' As SetupWorkshop_Click does.
+        Dim dfh As New DownloadFileHelper("", server.Prefix & "TELLEZA/TELLEZAWorkshop/TELLEZAWorkshop.exe", temp, "") With {.Delete = False, .ForceRedownload = True}
+        dfh.Start(True)
+        Assert.Equal(DownloadFileHelper.Stage.Finish, dfh.CurrentStage)
+        Assert.Equal("workshop", File.ReadAllText(Path.Combine(temp, "TELLEZAWorkshop.exe")))
+        Assert.Equal(Path.Combine(temp, "TELLEZAWorkshop.exe"), dfh.CacheFilePath)
+
         Dim missing As New DownloadFileHelper("", CommonConstant.HttpAPIUrl & "Resources/none.dll", NewFolder(), NewFolder())
         missing.Start(True)
         Assert.Equal(DownloadFileHelper.Stage.Failed, missing.CurrentStage)
@@ -67,7 +77,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub SelfUpdate_DeletesADownloadWhoseMD5IsNotTheServers()
+    Public Sub SelfUpdate_DeletesADownloadWhoseMD5IsNotTheServers_AndOldBuilds()
         Dim site = NewFolder()
         Dim update = Path.Combine(site, "Install2025", "CalsaRex.exe")
         WriteFile(update, "published build")
@@ -77,6 +87,10 @@ Public Class ServerTests
         File.WriteAllText(cached, "stale")
         Dim self = GetType(UpdateModel).Assembly.Location
         Dim selfMD5 = MD5.CalFileMD5(self)
+        Dim oldBuild = Path.Combine(Path.GetDirectoryName(self), "CalsaRex_20240101120000123")
+        Dim otherFile = Path.Combine(Path.GetDirectoryName(self), "CalsaRex_1")
+        File.WriteAllText(oldBuild, "")
+        File.WriteAllText(otherFile, "")
         UpdateModel._AlviRaUpdateAPIUrl = server.Prefix & "Install2025/SetupUpdate.ashx"
 
         Dim model As New UpdateModel(True)
@@ -84,6 +98,9 @@ Public Class ServerTests
         Assert.False(model.UpdateIsReady)
         Assert.False(File.Exists(cached))
         Assert.Equal(selfMD5, MD5.CalFileMD5(self))
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Not File.Exists(oldBuild), 10000))
+        Assert.True(File.Exists(otherFile))
+        File.Delete(otherFile)
         server.Stop()
     End Sub
 End Class
