@@ -122,12 +122,11 @@ Public Class Register
         RunTool("schtasks.exe", String.Format("/Create /F /TN {0} /SC ONLOGON /TR ""\""{1}\"" update""", TaskName, CommonConstant.InstallPath & "CalsaRex.exe"))
     End Sub
 
-    Private Shared Function RunTool(program As String, arguments As String) As Integer
+    Private Shared Sub RunTool(program As String, arguments As String)
         Using p = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .CreateNoWindow = True})
             p.WaitForExit()
-            Return p.ExitCode
         End Using
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Ends the running programs of the install folder, this one aside, so that their files can be
