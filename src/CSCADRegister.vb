@@ -16,14 +16,15 @@ Public Class CSCADRegister
     ''' </summary>
     Public Shared Function IsPluginInstalled(ByVal CADVersion As String) As Boolean
         Try
-            Dim tmp = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications\TELLEZAMan")
-            If tmp IsNot Nothing Then
-                If CInt(tmp.GetValue("LOADCTRLS", 0)) = 2 AndAlso CInt(tmp.GetValue("MANAGED", 0)) = 1 Then
-                    Dim loader As String = tmp.GetValue("LOADER", "")
-                    Dim Partloader As String = InstallPath & "TELLEZAMan_C.dll"
-                    If loader.ToLower = Partloader.ToLower Then Return True
+            Using tmp = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications\TELLEZAMan")
+                If tmp IsNot Nothing Then
+                    If CInt(tmp.GetValue("LOADCTRLS", 0)) = 2 AndAlso CInt(tmp.GetValue("MANAGED", 0)) = 1 Then
+                        Dim loader As String = tmp.GetValue("LOADER", "")
+                        Dim Partloader As String = InstallPath & "TELLEZAMan_C.dll"
+                        If loader.ToLower = Partloader.ToLower Then Return True
+                    End If
                 End If
-            End If
+            End Using
         Catch ex As Exception
 
         End Try
@@ -44,15 +45,15 @@ Public Class CSCADRegister
             Using Key = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications")
                 If Load Then
                     Dim Loader = InstallPath & "TELLEZAMan_C.dll"
-                    Dim TELLEZAMan = Key.CreateSubKey("TELLEZAMan")
-                    TELLEZAMan.SetValue("DESCRIPTION", "赫思CAD工具")
-                    TELLEZAMan.SetValue("LOADCTRLS", 2, RegistryValueKind.DWord)
-                    TELLEZAMan.SetValue("LOADER", Loader, RegistryValueKind.String)
-                    TELLEZAMan.SetValue("MANAGED", 1, RegistryValueKind.DWord)
+                    Using TELLEZAMan = Key.CreateSubKey("TELLEZAMan")
+                        TELLEZAMan.SetValue("DESCRIPTION", "赫思CAD工具")
+                        TELLEZAMan.SetValue("LOADCTRLS", 2, RegistryValueKind.DWord)
+                        TELLEZAMan.SetValue("LOADER", Loader, RegistryValueKind.String)
+                        TELLEZAMan.SetValue("MANAGED", 1, RegistryValueKind.DWord)
+                    End Using
 
-                    ' File.Copy does not overwrite. If a copy already exists this throws after the
-                    ' registry values are written, and the outer Catch hides it.
-                    IO.File.Copy(TellezaCui, TellezaCuiCopy)
+                    ' An earlier copy is replaced, so a repair brings the current cui.
+                    IO.File.Copy(TellezaCui, TellezaCuiCopy, True)
                 Else
                     ' False makes a missing subkey a no-op rather than an error.
                     Key.DeleteSubKeyTree("TELLEZAMan", False)

@@ -15,17 +15,22 @@ Public Class GetDefaultWebBrowser
             ' supplies the command.
             If Not objRegKey Is Nothing Then
                 objProgId = objRegKey.GetValue("ProgId")
+                objRegKey.Close()
                 'Sometimes it get's it's path direct from the UserChoice subkey
                 objRegKey =
                    My.Computer.Registry.ClassesRoot.OpenSubKey(objProgId & "\shell\open\command", False)
                 ' A command such as "C:\App\browser.exe" "%1" loses its outer quotes, then
                 ' everything from the next quote on, leaving C:\App\browser.exe.
-                Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                Using objRegKey
+                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                End Using
             Else
                 'And sometimes it stores it with the other IE settings
                 objRegKey = My.Computer.Registry.LocalMachine.OpenSubKey(
                          "SOFTWARE\Classes\IE.HTTP\shell\open\command", False)
-                Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                Using objRegKey
+                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                End Using
             End If
         Catch
             ' A missing key also lands here, and the result is a bare file name rather than a full

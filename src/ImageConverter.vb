@@ -18,12 +18,13 @@ Public Class ImageConverter
 
             enc.Save(outStream)
 
-            Dim loadedBitmap = New Bitmap(outStream)
+            Using loadedBitmap = New Bitmap(outStream)
 
 
-            ' The copy is needed because a GDI+ Bitmap keeps reading from its source stream, and
-            ' the Using block disposes that stream on return.
-            Return New Bitmap(loadedBitmap)
+                ' The copy is needed because a GDI+ Bitmap keeps reading from its source stream, and
+                ' the Using block disposes that stream on return.
+                Return New Bitmap(loadedBitmap)
+            End Using
         End Using
 
     End Function
@@ -38,11 +39,12 @@ Public Class ImageConverter
             memoryStream.Write(array, 0, array.Length)
             memoryStream.Position = 0
 
-            Dim loadedBitmap = New Bitmap(memoryStream)
+            Using loadedBitmap = New Bitmap(memoryStream)
 
-            ' Copying detaches the result from the stream that is disposed when the Using block
-            ' ends.
-            Return New Bitmap(loadedBitmap)
+                ' Copying detaches the result from the stream that is disposed when the Using block
+                ' ends.
+                Return New Bitmap(loadedBitmap)
+            End Using
 
         End Using
 

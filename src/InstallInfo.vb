@@ -248,7 +248,7 @@ Public Class InstallInfo
 
     Friend Sub Load()
         If Installed Then
-            Dim reader As Xml.XmlReader
+            Dim reader As Xml.XmlReader = Nothing
             Try
                 reader = Xml.XmlReader.Create(RegFile)
 
@@ -303,9 +303,10 @@ Public Class InstallInfo
                             End Select
                     End Select
                 End While
-                reader.Close()
             Catch ex As Exception
 
+            Finally
+                reader?.Close()
             End Try
         End If
     End Sub
@@ -337,11 +338,11 @@ Public Class InstallInfo
                 writer.WriteString(Path)
                 writer.WriteEndElement()
                 writer.WriteStartElement("installdate")
-                ' On the first save the file gets today's date and an empty update date. The
-                ' InstallDate property itself stays "", so each later call restamps the date and
-                ' clears UpdateDate again until the file is reloaded.
+                ' On the first save the file and the InstallDate property get today's date and an
+                ' empty update date.
                 If InstallDate = "" Then
-                    writer.WriteString(Now.ToString("yyyy年MM月dd日"))
+                    InstallDate = Now.ToString("yyyy年MM月dd日")
+                    writer.WriteString(InstallDate)
                     UpdateDate = ""
                 Else
                     writer.WriteString(InstallDate)

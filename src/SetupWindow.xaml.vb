@@ -286,6 +286,7 @@ Public Class SetupWindow
                         Exit For
                     End If
                     Threading.Thread.Sleep(500)
+                    If j = 4 Then Throw New Exception("下载资源失败，请稍后再试！")
                 Next
             Next
             Me.Dispatcher.Invoke(Sub()
@@ -384,7 +385,7 @@ Public Class SetupWindow
     End Sub
 
     Private Sub SetupWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
-        If InstallStep = InstallStepEnum.Installing Then
+        If InstallStep = InstallStepEnum.Installing OrElse InstallStep = InstallStepEnum.Updating Then
             e.Cancel = True
         End If
     End Sub
@@ -483,11 +484,6 @@ Public Class SetupWindow
         Func.ConfirmGuid()
         InstallPath.Text = Common.InstallPath
         Cid.Text = ""
-        Try
-            My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Lsa\FipsAlgorithmPolicy", True).SetValue("Enabled", 0)
-        Catch ex As Exception
-
-        End Try
         InstallStep = InstallStepEnum.Ready
         If Common.Args.Contains("update", StringComparer.OrdinalIgnoreCase) Then
             SetupButton.Visibility = Visibility.Visible

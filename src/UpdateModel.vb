@@ -106,7 +106,8 @@ Public Class UpdateModel
                                               Dim json As JObject = JObject.Parse(respStr)
                                               updateMD5 = json("md5")
                                           Catch ex As Exception
-
+                                              IsChecking = False
+                                              Return
                                           End Try
 
                                           Try
@@ -172,16 +173,18 @@ Public Class UpdateModel
 
 
     Friend Sub Update()
+        Dim oldPath As String = Path.Combine(Path.GetDirectoryName(_appPath), "CalsaRex_" & Now.ToString("yyyyMMddhhmmssfff"))
         Try
             If File.Exists(TargetUpdateFile) Then
-                My.Computer.FileSystem.RenameFile(_appPath, "CalsaRex_" & Now.ToString("yyyyMMddhhmmssfff"))
+                My.Computer.FileSystem.RenameFile(_appPath, Path.GetFileName(oldPath))
                 System.IO.File.Move(TargetUpdateFile, _appPath)
-                Process.Start(_appPath, String.Join(" ", Common.Args) & " selfupdate")
+                Process.Start(_appPath, String.Join(" ", Common.Args.Select(Function(a) """" & a & """")) & " selfupdate")
                 Environment.Exit(0)
 
 
             End If
         Catch ex As Exception
+            If Not File.Exists(_appPath) AndAlso File.Exists(oldPath) Then File.Move(oldPath, _appPath)
             UpdateIsReady = False
         End Try
 

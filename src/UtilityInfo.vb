@@ -86,6 +86,7 @@ Public Class UtilityInfo
         Try
             Dim TmpUtilityInfo As New UtilityInfo
             Dim guid = ""
+            Dim appjo As JObject = Nothing
             For Each pro In JO.Properties
                 Select Case pro.Name.ToLower
                     Case "name".ToLower
@@ -98,15 +99,16 @@ Public Class UtilityInfo
                         TmpUtilityInfo.Target = pro.Value.ToString
                     Case "guid"
                         guid = pro.Value.ToString
-                    ' "guid" must come before "app" in the object, or an empty guid is injected.
-                    ' AddFirst changes the nested object and throws if it already holds "guid", so
-                    ' parsing the same JObject twice returns Nothing.
+                    ' A copy of the app object gets the tool's guid once every member is read; a
+                    ' guid of its own stays.
                     Case "app"
-                        Dim appjo = CType(pro.Value, JObject)
-                        appjo.AddFirst(New JProperty("guid", guid))
-                        TmpUtilityInfo.AppInfo = AppInfo.Parse(appjo)
+                        appjo = CType(pro.Value.DeepClone, JObject)
                 End Select
             Next
+            If appjo IsNot Nothing Then
+                If appjo("guid") Is Nothing Then appjo.AddFirst(New JProperty("guid", guid))
+                TmpUtilityInfo.AppInfo = AppInfo.Parse(appjo)
+            End If
             Return TmpUtilityInfo
         Catch ex As Exception
             Return Nothing
