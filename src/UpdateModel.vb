@@ -106,8 +106,8 @@ Public Class UpdateModel
                                               Dim json As JObject = JObject.Parse(respStr)
                                               updateMD5 = json("md5")
                                           Catch ex As Exception
-                                              IsChecking = False
-                                              Return
+                                              ' No answer: taken as up to date, so nothing is downloaded.
+                                              updateMD5 = fileMD5
                                           End Try
 
                                           Try
