@@ -405,21 +405,21 @@ Public Class AppInfo
                         AI.WebUrl = P.Value.ToString()
                     Case "packageurl"
                         AI.PackageUrl = P.Value.ToString()
-                    Case "name".ToLower()
+                    Case "name"
                         AI.Name = P.Value.ToString()
                         AI.InstallInfo.Name = AI.Name
-                    Case "GUID".ToLower()
+                    Case "guid"
                         AI.GUID = P.Value.ToString()
                         AI.InstallInfo.GUID = AI.GUID
-                    Case "Version".ToLower()
+                    Case "version"
                         AI.Version = P.Value.ToString()
-                    Case "Path".ToLower()
+                    Case "path"
                         AI.Path = P.Value.ToString()
                         AI.InstallInfo.Path = AI.Path
                         ' %5C is an encoded backslash, so for Path "A" the server is asked for
                         ' "A\cover.png".
                         AI.Cover = CommonConstant.ServerSite & "/TELLEZA/API/appimage.ashx?path=" & AI.Path & "%5Ccover.png"
-                    Case "Video".ToLower()
+                    Case "video"
                         ' The URL uses Path as it stands when this key is read, so "video"
                         ' must come after "path" in the JSON or the path part is empty. An
                         ' empty video name leaves Video as "".
@@ -427,30 +427,30 @@ Public Class AppInfo
                         If videoName <> "" Then
                             AI.Video = CommonConstant.ServerSite & "/TELLEZA/API/appvideo.ashx?path=" & AI.Path & "%5C" & videoName
                         End If
-                    Case "FuncInfo".ToLower()
+                    Case "funcinfo"
                         AI.FuncInfo = P.Value.ToString()
-                    Case "ShortInfo".ToLower()
+                    Case "shortinfo"
                         AI.ShortInfo = P.Value.ToString()
-                    Case "Publisher".ToLower()
+                    Case "publisher"
                         AI.Publisher = P.Value.ToString()
-                    Case "Copyright".ToLower()
+                    Case "copyright"
                         AI.Copyright = P.Value.ToString()
-                    Case "PublishDate".ToLower()
+                    Case "publishdate"
                         AI.PublishDate = P.Value.ToString()
-                    Case "UpdateDate".ToLower()
+                    Case "updatedate"
                         AI.UpdateDate = P.Value.ToString()
-                    Case "Tag".ToLower()
+                    Case "tag"
                         AI.Tag = P.Value.ToString()
-                    Case "cadsurppout".ToLower()
+                    Case "cadsurppout"
                         AI.cadsurppout = P.Value.ToString()
-                    Case "suggestLaunguage".ToLower()
+                    Case "suggestlaunguage"
                         AI.suggestLaunguage = P.Value.ToString()
-                    Case "size".ToLower()
+                    Case "size"
                         AI.size = P.Value.ToString()
-                    Case "md5".ToLower()
+                    Case "md5"
                         AI.md5 = P.Value.ToString()
                         AI.InstallInfo.newmd5 = AI.md5
-                    Case "backcolor".ToLower()
+                    Case "backcolor"
                         AI.backcolor = P.Value.ToString()
                         AI.InstallInfo.backColor = AI.backcolor
                     Case "vip"

@@ -127,11 +127,11 @@ Public Class SetupWindow
     Private Function CurrentDomain_AssemblyResolve(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
         Dim result As Reflection.Assembly = Nothing
         Dim argName As String = args.Name.ToLower
-        If argName.Contains("DotNetZip".ToLower) Then
+        If argName.Contains("dotnetzip") Then
             result = System.Reflection.Assembly.LoadFrom(System.IO.Path.Combine(Common.InstallPath, "DotNetZip.dll"))
-        ElseIf argName.Contains("Store".ToLower) Then
+        ElseIf argName.Contains("store") Then
             result = System.Reflection.Assembly.LoadFrom(System.IO.Path.Combine(Common.InstallPath, "TELLEZA Store.exe"))
-        ElseIf argName.Contains("Json".ToLower) Then
+        ElseIf argName.Contains("json") Then
             result = System.Reflection.Assembly.Load(My.Resources.Newtonsoft_Json)
         End If
         Return result

@@ -89,13 +89,13 @@ Public Class UtilityInfo
             Dim appjo As JObject = Nothing
             For Each pro In JO.Properties
                 Select Case pro.Name.ToLower
-                    Case "name".ToLower
+                    Case "name"
                         TmpUtilityInfo.Name = pro.Value.ToString
-                    Case "info".ToLower
+                    Case "info"
                         TmpUtilityInfo.Info = pro.Value.ToString
-                    Case "path".ToLower
+                    Case "path"
                         TmpUtilityInfo.Path = pro.Value.ToString
-                    Case "target".ToLower
+                    Case "target"
                         TmpUtilityInfo.Target = pro.Value.ToString
                     Case "guid"
                         guid = pro.Value.ToString
