@@ -40,7 +40,7 @@ Public Class CSCADRegister
             'SOFTWARE\CSCAD\CSCAD22x64\Applications
             Dim TellezaCui = Path.Combine(CommonConstant.InstallPath, "telleza.cui")
             Dim CSCADPath = Path.Combine(CommonConstant.ConfigDir, "CSCAD")
-            Dim dir = Directory.CreateDirectory(CSCADPath)
+            Directory.CreateDirectory(CSCADPath)
             Dim TellezaCuiCopy = Path.Combine(CSCADPath, "telleza.cui")
             Using Key = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\CSCAD\CSCAD" & CADVersion & "\Applications")
                 If Load Then

@@ -264,12 +264,10 @@ Public Class InstallInfo
                                 Case "name"
                                     Name = reader.ReadInnerXml
                                 Case "index"
-                                    Dim Temp As String = ""
                                     ' On failure TryParse sets the result to 0, so unparsable text
                                     ' gives 0, not the previous value or 9999.
                                     Dim Temp_Int As Integer = Index
-                                    Temp = reader.ReadInnerXml
-                                    Integer.TryParse(Temp, Temp_Int)
+                                    Integer.TryParse(reader.ReadInnerXml, Temp_Int)
                                     Index = Temp_Int
                                 Case "guid"
                                 Case "path"
@@ -294,10 +292,8 @@ Public Class InstallInfo
                                 Case "canuninstall"
                                     CanUninstall = CBool(reader.ReadInnerXml)
                                 Case "systemindex"
-                                    Dim Temp As String = ""
                                     Dim Temp_Int As Integer = SystemIndex
-                                    Temp = reader.ReadInnerXml
-                                    Integer.TryParse(Temp, Temp_Int)
+                                    Integer.TryParse(reader.ReadInnerXml, Temp_Int)
                                     SystemIndex = Temp_Int
 
                             End Select

@@ -3,15 +3,14 @@ Imports System.Security.Cryptography
 Imports System.Text
 
 ''' <summary>
-''' Hashes come back as lowercase hex from BTs, so a 16-byte MD5 digest always gives a 32-character
-''' string.
+''' Hashes come back as lowercase hex from BytesToHex, so a 16-byte MD5 digest always gives a
+''' 32-character string.
 ''' </summary>
 Public Class MD5
     Public Shared Function CalByteSMD5(Bytes As Byte()) As String
         Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
-        Dim ByteMD5 As [Byte]() = MD5.ComputeHash(Bytes)
-        Dim Base16 As String = BTs(ByteMD5)
-        Return Base16
+        Dim ByteMD5 As Byte() = MD5.ComputeHash(Bytes)
+        Return BytesToHex(ByteMD5)
     End Function
 
     Public Shared Function CalFileMD5(file As String) As String
@@ -19,10 +18,9 @@ Public Class MD5
         ' FileShare.Read lets other readers keep the file open while it is hashed, and
         ' FileMode.Open throws if the file does not exist.
         Dim CalFile As New System.IO.FileStream(file, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-        Dim ByteMD5 As [Byte]() = MD5.ComputeHash(CalFile)
+        Dim ByteMD5 As Byte() = MD5.ComputeHash(CalFile)
         CalFile.Dispose()
-        Dim Base16 As String = BTs(ByteMD5)
-        Return Base16
+        Return BytesToHex(ByteMD5)
     End Function
 
     Public Shared Function CalStrMD5(InStr As String) As String
@@ -30,21 +28,19 @@ Public Class MD5
         ' Encoding.Default is the machine's ANSI code page, so the same text can hash differently
         ' on machines with other code pages, and differently from the UTF-8 bytes PboFile uses.
         Dim Bytes As Byte() = System.Text.Encoding.Default.GetBytes(InStr)
-        Dim ByteMD5 As [Byte]() = MD5.ComputeHash(Bytes)
-        Dim Base16 As String = BTs(ByteMD5)
-        Return Base16
+        Dim ByteMD5 As Byte() = MD5.ComputeHash(Bytes)
+        Return BytesToHex(ByteMD5)
     End Function
 
     ''' <summary>
     ''' Each byte becomes exactly two lowercase hex digits, for example 10 gives "0a" and 255 gives
     ''' "ff".
     ''' </summary>
-    Public Shared Function BTs(bt As Byte()) As String
+    Public Shared Function BytesToHex(bt As Byte()) As String
         Dim temp As String = ""
         For i As Integer = 0 To bt.Length - 1
             temp += bt(i).ToString("x2")
         Next
-        temp = temp
         Return temp
     End Function
 
@@ -121,10 +117,7 @@ Public Class PboFile
         '过程:  StringToByte
         '描述:  把一个字符串（可以是中英文），转化为byte数组
         '--------------------------------------------------------------------------------
-        Dim buff() As Byte
-
-        buff = System.Text.Encoding.UTF8.GetBytes(s)
-        Return buff
+        Return System.Text.Encoding.UTF8.GetBytes(s)
     End Function
 
     Public Shared Function ByteToString(ByVal b() As Byte) As String
@@ -132,11 +125,7 @@ Public Class PboFile
         '过程:  ByteToString
         '描述:  把一个byte数组，转化为字符串（可以处理中英文）
         ' ----------------------------------------------------------------------------
-        Dim buff() As Char
-        Dim Str As String
         ' Decoding with UTF-8 matches StringToByte, so non-ASCII text survives the round trip.
-        buff = System.Text.Encoding.UTF8.GetChars(b)
-        Str = New String(buff)
-        Return Str
+        Return New String(System.Text.Encoding.UTF8.GetChars(b))
     End Function
 End Class

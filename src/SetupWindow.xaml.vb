@@ -498,7 +498,7 @@ Public Class SetupWindow
         Me.Show()
         Headline.Text = Einfo.Headline
         If Einfo.Company <> "" Then
-            ForCompany.Text = String.Format("{0}", Einfo.Company)
+            ForCompany.Text = Einfo.Company
         End If
         If AutoCADRegister.CADs.Count = 0 AndAlso ZWCADRegister.ZWCADs.Count = 0 AndAlso GStarCADRegister.GStarCADs.Count = 0 Then
             InstallStep = InstallStepEnum.NotReady
