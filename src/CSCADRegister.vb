@@ -143,12 +143,12 @@ Public Class GetInstalledCSCAD
     ''' to Root. AutoCAD and ZWCAD are found the same way as CSCAD.
     ''' </summary>
     Friend Shared Function GetCADs(Root As String, VersionPattern As String, LocationValue As String, NameFormat As String, Down As Single, Up As Single) As List(Of CSCAD)
-        Dim i As New List(Of CSCAD)
+        Dim found As New List(Of CSCAD)
         Try
-            Dim UEVs = {Root}
-            For Each UEV In UEVs
-                Dim UEVKey1 = My.Computer.Registry.LocalMachine.OpenSubKey(UEV)
-                For Each v In UEVKey1.GetSubKeyNames
+            Dim RootPaths = {Root}
+            For Each RootPath In RootPaths
+                Dim RootKey = My.Computer.Registry.LocalMachine.OpenSubKey(RootPath)
+                For Each v In RootKey.GetSubKeyNames
                     Try
                         ' For CSCAD only names like "V23x64" match, in any case as the registry's names,
                         ' leaving "23". Any other name gives "", CSng throws, and the catch skips that
@@ -156,7 +156,7 @@ Public Class GetInstalledCSCAD
                         Dim innerv = System.Text.RegularExpressions.Regex.Match(v, VersionPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Value
                         Dim innervsing As Single = CSng(innerv)
                         If innervsing > Up OrElse innervsing < Down Then Continue For
-                        Dim Key = UEVKey1.OpenSubKey(v)
+                        Dim Key = RootKey.OpenSubKey(v)
                         'SOFTWARE\CSCAD\CSCAD22\Profiles\Default\Config
                         For Each Profile In Key.GetSubKeyNames
                             Dim Key2 = Key.OpenSubKey(Profile)
@@ -166,7 +166,7 @@ Public Class GetInstalledCSCAD
                                 Continue For
                             End If
                             Dim aCompatible As New CSCAD(String.Format(NameFormat, innerv), "\" & v & "\" & Profile, innervsing, InstallDir)
-                            i.Add(aCompatible)
+                            found.Add(aCompatible)
                             Key2.Close()
                         Next
                         Key.Close()
@@ -174,11 +174,11 @@ Public Class GetInstalledCSCAD
 
                     End Try
                 Next
-                UEVKey1.Close()
+                RootKey.Close()
             Next
         Catch ex As Exception
         End Try
-        Return i
+        Return found
     End Function
 
 End Class

@@ -46,19 +46,19 @@ Public Class GetInstalledGStarCAD
     End Enum
 
     Public Shared Function GetGStarCADs(Optional ByVal Down As Single = 24, Optional ByVal Up As Single = 99.9) As List(Of GStarCAD)
-        Dim i As New List(Of GStarCAD)
+        Dim found As New List(Of GStarCAD)
         Try
-            Dim UEVs = {"SOFTWARE\GstarSoft\GstarCAD"}
-            For Each UEV In UEVs
-                Dim UEVKey1 = My.Computer.Registry.LocalMachine.OpenSubKey(UEV)
-                For Each v In UEVKey1.GetSubKeyNames
+            Dim RootPaths = {"SOFTWARE\GstarSoft\GstarCAD"}
+            For Each RootPath In RootPaths
+                Dim RootKey = My.Computer.Registry.LocalMachine.OpenSubKey(RootPath)
+                For Each v In RootKey.GetSubKeyNames
                     Try
                         ' Drops the first character, so "G24" gives 24. A non-numeric remainder
                         ' throws and the catch skips that subkey. Down and Up are inclusive.
                         Dim innerv = v.Substring(1, v.Length - 1)
                         Dim innervsing As Single = CSng(innerv)
                         If innervsing > Up OrElse innervsing < Down Then Continue For
-                        Dim Key = UEVKey1.OpenSubKey(v)
+                        Dim Key = RootKey.OpenSubKey(v)
                         'SOFTWARE\GstarSoft\GstarCAD\G24\XXX
                         For Each Profile In Key.GetSubKeyNames
                             Dim Key2 = Key.OpenSubKey(Profile)
@@ -72,7 +72,7 @@ Public Class GetInstalledGStarCAD
                             ' Products from HKLM are always typed as the base product and keep the
                             ' stored name, or the fallback text if there is none.
                             Dim aCompatible As New GStarCAD(ProductName, "\" & v & "\" & Profile, innervsing, InstallDir, GStarTypes.FirstOrDefault(Function(a) a.Item1 = GStarType.GStarCAD))
-                            i.Add(aCompatible)
+                            found.Add(aCompatible)
                             Key2.Close()
                         Next
                         Key.Close()
@@ -80,7 +80,7 @@ Public Class GetInstalledGStarCAD
 
                     End Try
                 Next
-                UEVKey1.Close()
+                RootKey.Close()
             Next
         Catch ex As Exception
         End Try
@@ -113,7 +113,7 @@ Public Class GetInstalledGStarCAD
                                             ' so prefix + "2024" becomes prefix + label + " 2024".
                                             ' Names that don't match keep their text.
                                             Dim aCompatible As New GStarCAD(Text.RegularExpressions.Regex.Replace(ProductName, "(?<=^浩辰CAD)[^\d]*(?=\d+$)", cfg.Item2 & " "), "\" & v & "\" & Profile, innervsing, InstallDir, cfg)
-                                            i.Add(aCompatible)
+                                            found.Add(aCompatible)
                                         End If
                                     End Using
                                 Next
@@ -125,6 +125,6 @@ Public Class GetInstalledGStarCAD
             Catch ex As Exception
             End Try
         Next
-        Return i
+        Return found
     End Function
 End Class
