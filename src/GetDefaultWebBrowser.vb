@@ -1,11 +1,11 @@
 Imports Microsoft.Win32
 
 Public Class GetDefaultWebBrowser
+    ''' <summary>
+    ''' Picks out the path to the default browser from the registry
+    ''' </summary>
+    ''' <returns>Path to the BrowserExe</returns>
     Friend Shared Function BrowserPath()
-        ''' <summary>
-        ''' Picks out the path to the default browser from the registry
-        ''' </summary>
-        ''' <returns>Path to the BrowserExe</returns>
         Try
             Dim objRegKey As RegistryKey
             Dim objProgId As String
@@ -22,14 +22,14 @@ Public Class GetDefaultWebBrowser
                 ' A command such as "C:\App\browser.exe" "%1" loses its outer quotes, then
                 ' everything from the next quote on, leaving C:\App\browser.exe.
                 Using objRegKey
-                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(""""c).First()
                 End Using
             Else
                 'And sometimes it stores it with the other IE settings
                 objRegKey = My.Computer.Registry.LocalMachine.OpenSubKey(
                          "SOFTWARE\Classes\IE.HTTP\shell\open\command", False)
                 Using objRegKey
-                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(Chr(34)).First()
+                    Return CStr(objRegKey.GetValue("").Trim("""")).Split(""""c).First()
                 End Using
             End If
         Catch
