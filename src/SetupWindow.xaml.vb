@@ -373,10 +373,10 @@ Public Class SetupWindow
     End Sub
 
     Private Sub DownloadFileHelper_ReportPosition(sender As Object, pos As Long)
-        Dim helper As DownloadFileHelper = CType(sender, DownloadFileHelper)
+        Dim helper As DownloadFileHelper = sender
         Me.Dispatcher.Invoke(Sub()
                                  Try
-                                     ProccessBar.Value = 5 + (FileIndex * (80 / FileCount)) + CDbl(pos) / CDbl(helper.ContentLength) * (80 / FileCount)
+                                     ProccessBar.Value = 5 + (FileIndex * (80 / FileCount)) + pos / helper.ContentLength * (80 / FileCount)
                                      ProccessText.Text = "正在安装 " & CInt(ProccessBar.Value) & " %"
                                  Catch ex As Exception
 

@@ -102,7 +102,7 @@ Public Class UtilityInfo
                     ' A copy of the app object gets the tool's guid once every member is read; a
                     ' guid of its own stays.
                     Case "app"
-                        appjo = CType(pro.Value.DeepClone, JObject)
+                        appjo = pro.Value.DeepClone
                 End Select
             Next
             If appjo IsNot Nothing Then
