@@ -93,7 +93,7 @@ Public Class Register
     ''' <summary>
     ''' The uninstall entry; its command opens this wizard from the install folder.
     ''' </summary>
-    Public Shared Sub RegeistToWindows()
+    Public Shared Sub RegistToWindows()
         Using key = My.Computer.Registry.CurrentUser.CreateSubKey(UninstallKey)
             key.SetValue("DisplayName", ProductName)
             key.SetValue("DisplayIcon", CommonConstant.InstallPath & StoreProgram)
@@ -149,7 +149,7 @@ Public Class Register
     ''' <summary>
     ''' Company data is what the workshop left for its install (ExtraInfo): used once, it is removed.
     ''' </summary>
-    Public Shared Sub ClearCompanyDate()
+    Public Shared Sub ClearCompanyData()
         If File.Exists(ExtraInfo.FilePath) Then File.Delete(ExtraInfo.FilePath)
     End Sub
 End Class

@@ -298,7 +298,7 @@ Public Class SetupWindow
                                          ProccessBar.Value = 90
                                          ProccessText.Text = "正在安装 " & CInt(ProccessBar.Value) & " %"
                                      End Sub)
-                Register.RegeistToWindows()
+                Register.RegistToWindows()
                 Threading.Thread.Sleep(200)
                 Me.Dispatcher.Invoke(Sub()
                                          ProccessBar.Value = 91
@@ -330,7 +330,7 @@ Public Class SetupWindow
                 Register.InstallSchedulerLast()
                 If Not InstallStep = InstallStepEnum.Updating Then
                     Threading.Thread.Sleep(500)
-                    Register.ClearCompanyDate()
+                    Register.ClearCompanyData()
                     Try
                         File.Delete(IO.Path.Combine(Common.InstallPath, "Refer.rer"))
                     Catch ex As Exception

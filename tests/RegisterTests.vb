@@ -40,12 +40,12 @@ Public Class RegisterTests
         Register.UninstallService()
         Register.ClearProcess(False)
         WriteFile(store, "store")
-        Register.RegeistToWindows()
+        Register.RegistToWindows()
         Register.WriteToStartMenu()
         Register.CreatLink("赫思CAD工具商店", desktop, "管理赫思CAD工具的功能", store, "", "")
         Register.InstallService()
         Register.InstallSchedulerLast()
-        Register.ClearCompanyDate()
+        Register.ClearCompanyData()
 
         For Each folder In {desktop, Register.StartMenuFolder}
             Dim link = CreateObject("WScript.Shell").CreateShortcut(Path.Combine(folder, "赫思CAD工具商店.lnk"))

@@ -78,7 +78,7 @@ Public Class StoreTests
 
         File.WriteAllText(ExtraInfo.FilePath, "ZZ")
         Assert.Null(ExtraInfo.ReadInfo())
-        Register.ClearCompanyDate()
+        Register.ClearCompanyData()
         Assert.False(File.Exists(ExtraInfo.FilePath))
     End Sub
 End Class
